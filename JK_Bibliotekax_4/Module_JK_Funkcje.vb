@@ -93,7 +93,7 @@ Public Module Module_JK_Licencja
     ' There is no licence here: the program runs as its demo version.
     Public _Czy_Wersja_Demo As Boolean = True
     Public _Licencja_WersjaNr As Integer
-    Public _Sprawdzac_Wersje As Boolean = True
+    Public _Sprawdzac_Wersje As Boolean
 
 End Module
 
