@@ -258,10 +258,12 @@ Public Class Form1
 
                 If okno.ShowDialog = DialogResult.OK Then
                     pom_Wyciag.Numer_Rachunku = okno.ComboBox1.Text
+                    okno.Dispose()
                     ' The list text is "[Akronim] number". Text from the "] " onwards is kept and
                     ' spaces and dashes are removed, so "[BANK] 12 34-56" gives "123456".
                     pom_Wyciag.Numer_Rachunku = Mid(pom_Wyciag.Numer_Rachunku, InStr(pom_Wyciag.Numer_Rachunku, "] ") + 1).Replace(" ", "").Replace("-", "").Trim
                 Else
+                    okno.Dispose()
                     JK_Komunikat(, 17, , "||Nie wybrano rejestru, przerywam import wyciągu!")
                     Exit Sub
                 End If

@@ -28,9 +28,14 @@ Public Module Module_OPT_LogowanieAutomatyczne
         KNT.Nazwa1 = Mid(_Nazwa.Trim, 1, 50)
         KNT.Nazwa2 = Mid(_Nazwa.Trim, 51, 50)
         KNT.Nazwa3 = Mid(_Nazwa.Trim, 101, 50)
+        ' The address part not given is cleared, so no earlier entry's address stays beside it.
         If _czy_Dodatkowe = True Then
             KNT.Adres.Dodatkowe = _Dodatkowe.Trim
+            KNT.Adres.Ulica = ""
+            KNT.Adres.KodPocztowyZKreska = ""
+            KNT.Adres.Miasto = ""
         Else
+            KNT.Adres.Dodatkowe = ""
             KNT.Adres.Ulica = _Ulica.Trim
             KNT.Adres.KodPocztowyZKreska = _KodPocztowy.Trim
             KNT.Adres.Miasto = _Miasto.Trim
@@ -148,11 +153,13 @@ Dalej_Pomin:
                 If _rachunek_Form_Wprowadz_Lista.ComboBox1.Items.Count > 0 Then _rachunek_Form_Wprowadz_Lista.ComboBox1.SelectedIndex = 0
                 If _rachunek_Form_Wprowadz_Lista.ShowDialog() = Windows.Forms.DialogResult.OK Then
                     pom_Wyciag.Numer_Rachunku = _rachunek_Form_Wprowadz_Lista.ComboBox1.Text
+                    _rachunek_Form_Wprowadz_Lista.Dispose()
                     ' Keeps only the account number from the "[acronym] number" text. For "[BANK]
                     ' 12-34", InStr gives 6, Mid from 7 gives " 12-34", and cleaning leaves
                     ' "1234".
                     pom_Wyciag.Numer_Rachunku = Mid(pom_Wyciag.Numer_Rachunku, InStr(pom_Wyciag.Numer_Rachunku, "] ") + 1).Replace(" ", "").Replace("-", "").Trim
                 Else
+                    _rachunek_Form_Wprowadz_Lista.Dispose()
                     Module_Komunikat.JK_Komunikat(1, 17, "", "||Nie wybrano rejestru, przerywam import wyciągu!", "", 1, "", 0, True, -1, DialogResult.OK, -1, "", 0, Nothing)
 
                     ' Cancelling leaves before the status label is reset at the end.
