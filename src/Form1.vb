@@ -287,8 +287,8 @@ Public Class Form1
                     ' The register is matched on its account number with dashes and spaces removed
                     ' on both sides. Single quotes are doubled for the SQL literal.
                     Rejestr_KB = JK_OPT_Sesja.CreateObject("CDN.Rachunki").Item("replace(replace(BRa_RachunekNr,'-',''),' ','') = '" & pom_Wyciag.Numer_Rachunku.Replace(" ", "").Replace("-", "").Trim.Replace("'", "''") & "'")
-                    Dim DefinicjaKPID = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_Symbol='KP'")
-                    Dim DefinicjaKWID = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_Symbol='KW'")
+                    Dim DefinicjaKP = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_Symbol='KP'")
+                    Dim DefinicjaKW = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_Symbol='KW'")
 
                     Try
 
@@ -296,12 +296,12 @@ Public Class Form1
                         ' date <= DataZam, or DataDok <= date with no DataZam. Dates are compared
                         ' as yyyy-MM-dd text, whose order matches date order. The first matching
                         ' row is used.
-                        Dim ile_warunkow = " BRp_BRaID = " & Rejestr_KB.ID
-                        ile_warunkow = ile_warunkow & " and ((convert(nvarchar(10), BRp_DataDok , 120) <= '" & Format(Pozycja.Data_Ksiegowania, "yyyy-MM-dd") & "' and convert(nvarchar(10), BRp_DataZam , 120) >= '" & Format(Pozycja.Data_Ksiegowania, "yyyy-MM-dd") & "') "
-                        ile_warunkow = ile_warunkow & " or  (convert(nvarchar(10), BRp_DataDok , 120) <= '" & Format(Pozycja.Data_Ksiegowania, "yyyy-MM-dd") & "' and BRp_DataZam is null ) )"
+                        Dim _select = " BRp_BRaID = " & Rejestr_KB.ID
+                        _select = _select & " and ((convert(nvarchar(10), BRp_DataDok , 120) <= '" & Format(Pozycja.Data_Ksiegowania, "yyyy-MM-dd") & "' and convert(nvarchar(10), BRp_DataZam , 120) >= '" & Format(Pozycja.Data_Ksiegowania, "yyyy-MM-dd") & "') "
+                        _select = _select & " or  (convert(nvarchar(10), BRp_DataDok , 120) <= '" & Format(Pozycja.Data_Ksiegowania, "yyyy-MM-dd") & "' and BRp_DataZam is null ) )"
 
 
-                        Dim DT As DataTable = Tabela_Select("*", "cdn.BnkRaporty", ile_warunkow, "", False, 0)
+                        Dim DT As DataTable = Tabela_Select("*", "cdn.BnkRaporty", _select, "", False, 0)
                         If DT.Rows.Count > 0 Then
                             _RaportKB = JK_OPT_Sesja.CreateObject("CDN.RaportyKB").Item(" BRp_BRpID = " & DT.Rows(0)("BRp_BRpID"))
                         Else
@@ -329,7 +329,7 @@ Public Class Form1
                         Dim _Zapis As ZapisKB = _RaportKB.ZapisyKB.AddNew
                         _Zapis.Rachunek = _RaportKB.Rachunek
                         ' Receipts use the KP definition and payments the KW definition.
-                        _Zapis.DefinicjaDokumentu = IIf(Pozycja.Kierunek = JK_MT940_Wyciagi.JK_MT940_Wyciag.JK_MT940_Pozycja_Wyciagu.Kierunek_Kwoty.Wplata, DefinicjaKPID, DefinicjaKWID)
+                        _Zapis.DefinicjaDokumentu = IIf(Pozycja.Kierunek = JK_MT940_Wyciagi.JK_MT940_Wyciag.JK_MT940_Pozycja_Wyciagu.Kierunek_Kwoty.Wplata, DefinicjaKP, DefinicjaKW)
                         _Zapis.DataDok = Pozycja.Data_Ksiegowania
 
                         Dim Rachunek_Kontr As DataTable = Tabela_Select("SPL_PodmiotID, SPL_RachunekNr0", "CDN.SchematPlatnosci", "  ( SPL_RachunekNr0  = N'" & (Pozycja.Rachunek_Klienta & "").Trim.Replace("'", "''") & "')", "", False, 0)
