@@ -161,10 +161,10 @@ Public Class Form1
                         ' The receiver label is tested before the sender label. The counterparty
                         ' account is the whole field with the label removed and spaces and dashes
                         ' stripped. Example: "Rachunek odbiorcy: 12 3456-78" gives "12345678".
-                        If InStr((_R("Opis transakcji") & "").ToString.ToUpper, ("Rachunek odbiorcy:").ToString.ToUpper) > 0 Then
-                            POZ.Rachunek_Klienta = (_R("Opis transakcji") & "").ToString.ToUpper.Replace(("Rachunek odbiorcy:").ToString.ToUpper, "").Replace(" ", "").Replace("-", "").Trim
-                        ElseIf InStr((_R("Opis transakcji") & "").ToString.ToUpper, ("Rachunek nadawcy:").ToString.ToUpper) > 0 Then
-                            POZ.Rachunek_Klienta = (_R("Opis transakcji") & "").ToString.ToUpper.Replace(("Rachunek nadawcy:").ToString.ToUpper, "").Replace(" ", "").Replace("-", "").Trim
+                        If InStr((_R("Opis transakcji") & "").ToString.ToUpper, "Rachunek odbiorcy:".ToUpper) > 0 Then
+                            POZ.Rachunek_Klienta = (_R("Opis transakcji") & "").ToString.ToUpper.Replace("Rachunek odbiorcy:".ToUpper, "").Replace(" ", "").Replace("-", "").Trim
+                        ElseIf InStr((_R("Opis transakcji") & "").ToString.ToUpper, "Rachunek nadawcy:".ToUpper) > 0 Then
+                            POZ.Rachunek_Klienta = (_R("Opis transakcji") & "").ToString.ToUpper.Replace("Rachunek nadawcy:".ToUpper, "").Replace(" ", "").Replace("-", "").Trim
                         Else
                             oo()
                         End If
