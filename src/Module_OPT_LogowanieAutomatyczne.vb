@@ -18,7 +18,6 @@ Public Module Module_OPT_LogowanieAutomatyczne
             JK_Module_Optima.JK_OPT_Nieokreslony = _Knt.Item("Knt_Kod='!NIEOKREŚLONY!'")
         End If
         Dim KNT As Object
-        KNT = Type.GetType("CDNHeal.Kontrahent")
 
         KNT = JK_Module_Optima.JK_OPT_Nieokreslony
         ' The NIP is kept as digits only: "12 34-56" becomes "123456".
@@ -52,7 +51,6 @@ Public Module Module_OPT_LogowanieAutomatyczne
 
 
         Dim KNT As Object
-        KNT = Type.GetType("CDNHeal.Kontrahent")
 
         If _czy_Nieokreslony = True Then
             Module_Form_Status.Form_Status_Dodaj_Opis("#PUżyję kontrahenta: !NIEOKREŚLONY!", False, "", False, False)
