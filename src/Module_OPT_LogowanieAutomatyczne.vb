@@ -248,8 +248,8 @@ Dalej_Pomin:
                             Dim pom_Definicja_Dokumentu_PLUS As Object
                             Dim pom_Definicja_Dokumentu_Minus As Object
 
-                            pom_Definicja_Dokumentu_PLUS = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").Item(("DDf_Symbol='KP'"))
-                            pom_Definicja_Dokumentu_Minus = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").Item(("DDf_Symbol='KW'"))
+                            pom_Definicja_Dokumentu_PLUS = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_Symbol='KP'")
+                            pom_Definicja_Dokumentu_Minus = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").Item("DDf_Symbol='KW'")
 
 
 
@@ -257,8 +257,8 @@ Dalej_Pomin:
                             pom_Zapis_KB = _Raport.ZapisyKB.AddNew
 
                             pom_Zapis_KB.Rachunek = _Raport.Rachunek
-                            ' Direction 1 takes the KP definition; every other direction takes KW.
-                            pom_Zapis_KB.DefinicjaDokumentu = IIf((pozycja_wyciagu.Kierunek = 1), pom_Definicja_Dokumentu_PLUS, pom_Definicja_Dokumentu_Minus)
+                            ' A receipt takes the KP definition; every other direction takes KW.
+                            pom_Zapis_KB.DefinicjaDokumentu = IIf(pozycja_wyciagu.Kierunek = Module_JK_MT940.JK_MT940_Wyciagi.JK_MT940_Wyciag.JK_MT940_Pozycja_Wyciagu.Kierunek_Kwoty.Wplata, pom_Definicja_Dokumentu_PLUS, pom_Definicja_Dokumentu_Minus)
                             pom_Zapis_KB.DataDok = Format(pozycja_wyciagu.Data_Ksiegowania, "yyyy-MM-dd")
 
 
@@ -293,7 +293,7 @@ Dalej_Pomin:
 
                                             Pracownik = JK_Bibliotekax_4.JK_Module_Optima.JK_OPT_Sesja.CreateObject("CDN.Pracownicy").Item("Pra_PraId = " & Pracownik_ID.Rows(0).Item("PRE_PraId"))
 
-                                            Pracownik_Stawka = Pracownik.Historia.Item(("Pre_dataDo = '2999-12-31'"))
+                                            Pracownik_Stawka = Pracownik.Historia.Item("Pre_dataDo = '2999-12-31'")
                                             pom_Zapis_KB.PodTypZrodla = 3
                                             pom_Zapis_KB.Podmiot = Pracownik_Stawka
                                             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#ZRachunek pracownika " & pom_Zapis_KB.Podmiot.Akronim & " znaleziony.", False, "", False, False)
@@ -325,7 +325,7 @@ Dalej_Pomin:
                             pom_Zapis_KB.Kierunek = pozycja_wyciagu.Kierunek
                             pom_Zapis_KB.KwotaKierunkowa = pozycja_wyciagu.Kwota
 
-                            JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("Kierunek kwoty: " & IIf(pozycja_wyciagu.Kierunek = 1, "przychód", "rozchód") & " oraz kwoota: " & pozycja_wyciagu.Kwota, False, "", False, False)
+                            JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("Kierunek kwoty: " & IIf(pozycja_wyciagu.Kierunek = Module_JK_MT940.JK_MT940_Wyciagi.JK_MT940_Wyciag.JK_MT940_Pozycja_Wyciagu.Kierunek_Kwoty.Wplata, "przychód", "rozchód") & " oraz kwoota: " & pozycja_wyciagu.Kwota, False, "", False, False)
 
 
                             ' Saving here commits the entry. A failure is logged under "(1)", and
