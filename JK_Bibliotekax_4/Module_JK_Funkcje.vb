@@ -100,7 +100,7 @@ End Module
 Public Module Module_Komunikat
 
     ''' <summary>The message window; "|" breaks a line.</summary>
-    Public Function JK_Komunikat(Optional _Typ As Integer = 1, Optional _Ikona As Integer = 0, Optional _Tytul As String = "", Optional _Tresc As String = "", Optional _Opcja5 As String = "", Optional _Opcja6 As Integer = 1, Optional _Opcja7 As String = "", Optional _Opcja8 As Integer = 0, Optional _Opcja9 As Boolean = True, Optional _Opcja10 As Integer = -1, Optional _Opcja11 As DialogResult = DialogResult.OK, Optional _Opcja12 As Integer = -1, Optional _Opcja13 As String = "", Optional _Opcja14 As Integer = 0, Optional _Opcja15 As Object = Nothing) As DialogResult
+    Public Function JK_Komunikat(Optional _Typ As Integer = 1, Optional _Ikona As Integer = 0, Optional _Tytul As String = "", Optional _Tresc As String = "") As DialogResult
         Return MessageBox.Show(_Tresc.Replace("|", vbNewLine), _Tytul)
     End Function
 

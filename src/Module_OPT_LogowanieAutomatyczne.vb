@@ -158,7 +158,7 @@ Dalej_Pomin:
                     pom_Wyciag.Numer_Rachunku = Mid(pom_Wyciag.Numer_Rachunku, InStr(pom_Wyciag.Numer_Rachunku, "] ") + 1).Replace(" ", "").Replace("-", "").Trim
                 Else
                     _rachunek_Form_Wprowadz_Lista.Dispose()
-                    Module_Komunikat.JK_Komunikat(1, 17, "", "||Nie wybrano rejestru, przerywam import wyciągu!", "", 1, "", 0, True, -1, DialogResult.OK, -1, "", 0, Nothing)
+                    Module_Komunikat.JK_Komunikat(, 17, , "||Nie wybrano rejestru, przerywam import wyciągu!")
 
                     ' Cancelling leaves before the status label is reset at the end.
                     Exit Sub
